@@ -1,9 +1,9 @@
 ' The served site as a browser reaches it (HTTP Basic sign-in, cookies, form postbacks), and the
-' sample database and directory, put back before each test.
+' sample database and directory that each test starts from.
 Public Class Site
     Public Const Url As String = "http://127.0.0.1:8080/admin/passwordresetportal/securitygroups/default.aspx"
-    Public Shared ReadOnly RepoRoot As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", ".."))
-    Public Shared ReadOnly Ldif As String = IO.Path.Combine(RepoRoot, "src", "App_Data", "directory.ldif")
+    Shared ReadOnly RepoRoot As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", ".."))
+    Shared ReadOnly Ldif As String = IO.Path.Combine(RepoRoot, "src", "App_Data", "directory.ldif")
     Shared ReadOnly Db As String = IO.Path.Combine(RepoRoot, "src", "App_Data", "passwordstate.db")
     ReadOnly cookies As New CookieContainer
     ReadOnly user As String
@@ -13,10 +13,23 @@ Public Class Site
 
     Sub New(Optional userName As String = "corp\admin")
         user = userName
+    End Sub
+
+    Shared Sub Reset()
         IO.File.Delete(Db)
         Dim sqlite As New Diagnostics.ProcessStartInfo("sqlite3", """" & Db & """ "".read db/schema.sql"" "".read db/sample.sql""") With {.WorkingDirectory = RepoRoot, .UseShellExecute = False}
         Diagnostics.Process.Start(sqlite).WaitForExit()
         IO.File.Copy(IO.Path.Combine(RepoRoot, "stubs", "DirectoryServices", "sample.ldif"), Ldif, True)
+    End Sub
+
+    ''' <summary>Replaces text in the served directory file: pairs of old and new text.</summary>
+    Shared Sub EditDirectory(ParamArray pairs() As String)
+        Dim text = IO.File.ReadAllText(Ldif)
+        For i = 0 To pairs.Length - 1 Step 2
+            Assert.Contains(pairs(i), text)
+            text = text.Replace(pairs(i), pairs(i + 1))
+        Next
+        IO.File.WriteAllText(Ldif, text)
     End Sub
 
     Function Open() As String
@@ -32,6 +45,12 @@ Public Class Site
             End If
         Next
         Return Send(form)
+    End Function
+
+    ''' <summary>Clicks a row's menu item (0 View Members, 1 Manual Synchronization, 2 Delete); rows are sorted by group name.</summary>
+    Function ClickMenu(row As Integer, item As Integer) As String
+        Open()
+        Return PostBack("RadGrid1$r" & row & "$RadMenu1", item.ToString())
     End Function
 
     Function Send(form As String) As String
@@ -60,16 +79,13 @@ Public Class Site
         Return Body
     End Function
 
-    ''' <summary>The rows of a query on the site's database, each row's fields joined by |.</summary>
-    Shared Function Rows(sql As String, ParamArray values() As Object) As List(Of String)
+    ''' <summary>Runs SQL on the site's database; the rows come back with their fields joined by |.</summary>
+    Shared Function Rows(sql As String) As List(Of String)
         Dim result As New List(Of String)
         Using connection As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Db)
             connection.Open()
             Using command = connection.CreateCommand()
                 command.CommandText = sql
-                For Each value In values
-                    command.Parameters.Add(New Mono.Data.Sqlite.SqliteParameter With {.Value = value})
-                Next
                 Using reader = command.ExecuteReader()
                     While reader.Read()
                         result.Add(String.Join("|", Enumerable.Range(0, reader.FieldCount).Select(Function(i) reader.GetValue(i).ToString())))
