@@ -78,13 +78,17 @@ Namespace System.DirectoryServices.AccountManagement
             Return If(e IsNot Nothing AndAlso e.IsA("group"), New GroupPrincipal(context, e), Nothing)
         End Function
 
-        ' Direct members (the group's member DNs) found anywhere in the forest, each with a context of its own domain.
+        ' Direct members (the group's member DNs) found anywhere in the forest, each with a context of its own domain (one bind per domain).
         Public Function GetMembers() As IEnumerable(Of Principal)
-            Dim r As New List(Of Principal)
+            Dim r As New List(Of Principal), contexts As New Dictionary(Of String, PrincipalContext)(StringComparer.OrdinalIgnoreCase)
             For Each dn In Entry.Values("member")
                 Dim x = Context.Dir.Find(dn)
                 If x Is Nothing Then Continue For
-                Dim c As New PrincipalContext(ContextType.Domain, Ldif.DnsName(x.Dn), Nothing, ContextOptions.Negotiate, Context.User, Context.Password)
+                Dim c As PrincipalContext = Nothing, domain = Ldif.DnsName(x.Dn)
+                If Not contexts.TryGetValue(domain, c) Then
+                    c = New PrincipalContext(ContextType.Domain, domain, Nothing, ContextOptions.Negotiate, Context.User, Context.Password)
+                    contexts(domain) = c
+                End If
                 r.Add(If(x.IsA("group"), CType(New GroupPrincipal(c, x), Principal), New UserPrincipal(c, x)))
             Next
             Return r
