@@ -8,8 +8,8 @@ port=${PORT:-8080}
 run=$root/.run
 mkdir -p "$run" "$root/src/App_Data"
 dotnet build "$root/src/App.vbproj" -nologo -v q
-[ -f "$root/src/App_Data/passwordstate.db" ] ||
-  sqlite3 "$root/src/App_Data/passwordstate.db" ".read $root/db/schema.sql" ".read $root/db/sample.sql"
+[ -f "$root/src/App_Data/portal.db" ] ||
+  sqlite3 "$root/src/App_Data/portal.db" ".read $root/db/schema.sql" ".read $root/db/sample.sql"
 [ -f "$root/src/App_Data/directory.ldif" ] || cp "$root/stubs/DirectoryServices/sample.ldif" "$root/src/App_Data/directory.ldif"
 cat > "$run/nginx.conf" <<CONF
 daemon off;

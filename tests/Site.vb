@@ -4,7 +4,7 @@ Public Class Site
     Public Const Url As String = "http://127.0.0.1:8080/admin/passwordresetportal/securitygroups/default.aspx"
     Shared ReadOnly RepoRoot As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", ".."))
     Shared ReadOnly Ldif As String = IO.Path.Combine(RepoRoot, "src", "App_Data", "directory.ldif")
-    Shared ReadOnly Db As String = IO.Path.Combine(RepoRoot, "src", "App_Data", "passwordstate.db")
+    Shared ReadOnly Db As String = IO.Path.Combine(RepoRoot, "src", "App_Data", "portal.db")
     ReadOnly cookies As New CookieContainer
     ReadOnly user As String
     Public Body As String = ""
