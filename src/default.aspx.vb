@@ -439,7 +439,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
     ''' <summary>
     ''' An empty SecurityGroupID returns users from every group. Otherwise only members of that
     ''' group are returned. Inner joins leave out any user whose domain or privileged account row
-    ''' has no match.
+    ''' has no match, and, from all groups, a UserID with no backslash (no NetBIOS domain part).
     ''' </summary>
     Function QueryUserAccounts(ByVal SecurityGroupID As String) As DataTable
         ' Depending on the parameter passed, this function returns all users either in all security groups, or only in a specific one
@@ -483,9 +483,9 @@ Partial Class admin_passwordresetportal_securitygroups_default
                 strSQL = strSQL & "INNER JOIN [PR_PrivilegedAccounts] ON PR_PrivilegedAccounts.PrivilegedAccountID = PR_ADDomains.PrivilegedAccountID "
                 strSQL = strSQL & "WHERE (PR_SecurityGroupsMembership.SecurityGroupID = ?)"
             Else
-                strSQL = "SELECT SID, UserID, FirstName, Surname, EmailAddress, UserPrincipalName, pwdLastSet, maxPwdAgeInDays, UserCannotChangePassword, PasswordNeverExpires, SUBSTRING(UserID, 1, (CHARINDEX('\', UserID) - 1)) AS PR_ADDomainNetBIOS, PR_ADDomains.FQDN, PR_ADDomains.ADDomainLDAP, PR_PrivilegedAccounts.UserName, PR_PrivilegedAccounts.Password "
+                strSQL = "SELECT SID, UserID, FirstName, Surname, EmailAddress, UserPrincipalName, pwdLastSet, maxPwdAgeInDays, UserCannotChangePassword, PasswordNeverExpires, SUBSTRING(UserID, 1, (NULLIF(CHARINDEX('\', UserID), 0) - 1)) AS PR_ADDomainNetBIOS, PR_ADDomains.FQDN, PR_ADDomains.ADDomainLDAP, PR_PrivilegedAccounts.UserName, PR_PrivilegedAccounts.Password "
                 strSQL = strSQL & "FROM [PR_UserAccounts] "
-                strSQL = strSQL & "INNER JOIN [PR_ADDomains] ON PR_ADDomains.ADDomainNetBIOS = SUBSTRING(UserID, 1, (CHARINDEX('\', UserID) - 1)) "
+                strSQL = strSQL & "INNER JOIN [PR_ADDomains] ON PR_ADDomains.ADDomainNetBIOS = SUBSTRING(UserID, 1, (NULLIF(CHARINDEX('\', UserID), 0) - 1)) "
                 strSQL = strSQL & "INNER JOIN [PR_PrivilegedAccounts] ON PR_PrivilegedAccounts.PrivilegedAccountID = PR_ADDomains.PrivilegedAccountID "
             End If
 

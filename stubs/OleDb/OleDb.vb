@@ -1,6 +1,6 @@
 ' Stand-in for SQL Server's OLE DB provider (not the real System.Data.OleDb): hands the code's OLE DB
 ' calls on to SQLite through Mono's Mono.Data.Sqlite (/usr/lib/mono/4.5/Mono.Data.Sqlite.dll).
-' Parameters bind by position to the ? placeholders; GETDATE() and CHARINDEX() are added as SQLite functions.
+' Parameters bind by position to the ? placeholders; GETDATE(), CHARINDEX() and SUBSTRING() are added as SQLite functions.
 Imports System.Globalization
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
@@ -14,6 +14,7 @@ Namespace System.Data.OleDb
         Shared Sub New()
             SqliteFunction.RegisterFunction(GetType(GetDateFunction))
             SqliteFunction.RegisterFunction(GetType(CharIndexFunction))
+            SqliteFunction.RegisterFunction(GetType(SubstringFunction))
         End Sub
 
         ' Mono.Data.Sqlite expands |DataDirectory| (Mono's ASP.NET host sets it to the app's App_Data).
@@ -161,6 +162,20 @@ Namespace System.Data.OleDb
         Public Overrides Function Invoke(args() As Object) As Object
             If TypeOf args(0) Is DBNull OrElse TypeOf args(1) Is DBNull Then Return DBNull.Value
             Return args(1).ToString().IndexOf(args(0).ToString(), StringComparison.OrdinalIgnoreCase) + 1
+        End Function
+    End Class
+
+    ' SUBSTRING(text, start, length) as SQL Server has it: a negative length fails the statement (SQLite's own gives '').
+    ' An Exception returned from Invoke is raised by Mono.Data.Sqlite as an SQL error.
+    <SqliteFunction(Name:="SUBSTRING", Arguments:=3, FuncType:=FunctionType.Scalar)>
+    Friend Class SubstringFunction
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            If args.Any(Function(a) TypeOf a Is DBNull) Then Return DBNull.Value
+            Dim text = args(0).ToString(), start = CLng(args(1)), length = CLng(args(2))
+            If length < 0 Then Return New ArgumentException("Invalid length parameter passed to the LEFT or SUBSTRING function.")
+            Dim first = Math.Max(start, 1), last = Math.Min(start + length - 1, text.Length)
+            Return If(last < first, "", text.Substring(CInt(first - 1), CInt(last - first + 1)))
         End Function
     End Class
 
