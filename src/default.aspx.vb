@@ -685,11 +685,13 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
     ''' <summary>
     ''' Fills the class-level SecurityGroupsMembership_AD_DataTable with user members and recurses
-    ''' into nested groups. Returns True when this level finishes without an exception, including
-    ''' when the group is not found. Returns False after logging an error.
+    ''' into nested groups. Returns True when this level and every nested group it walks finish
+    ''' without an exception, including when the group is not found. Returns False after logging an
+    ''' error, here or in a nested group.
     ''' </summary>
     Function QuerySecurityGroupsMembership_AD(ByVal intSecurityGroupID As Integer, ByVal strSecurityGroup As String, ByVal FQDN As String, ByVal DomainControllerFQDN As String, ByVal ObjectSID As String) As Boolean
         Dim blnReturnValue As Boolean = False    ' This flag is used to indicate if the Security Group was queried successfully or not
+        Dim blnNestedGroupsQueried As Boolean = True    ' Set to False when a nested group could not be queried
         Dim tmpDataTable As New DataTable
 
         tmpDataTable = New DataTable
@@ -904,14 +906,14 @@ Partial Class admin_passwordresetportal_securitygroups_default
                         End If
 
                     Else    ' Else is here to check if the objectClass is "Group" only, if so will call this function to go and query for members within the nested Group
-                        ' Add the object SID to the SecurityGroupProcessed datatable - this table will be used when recursing through NESTED group object so that any further recursion will not query the same Group with a last more than once, as this will result in an Infinite Loop
-                        SecurityGroupProcessed.Rows.Add(ObjectSID)
-
                         If Not Passwordstate.Common.QueryValueExistsInDataTable(SecurityGroupProcessed, "ObjectSID", oPrincipal.Sid.Value) Then
+                            ' Add the nested group's object SID to the SecurityGroupProcessed datatable - this table will be used when recursing through NESTED group object so that any further recursion will not query the same Group with a last more than once, as this will result in an Infinite Loop
+                            SecurityGroupProcessed.Rows.Add(oPrincipal.Sid.Value)
+
                             FQDN = Passwordstate.ActiveDirectory.GetDomainFQDN(oPrincipal.DistinguishedName)
 
-                            ' And now we need to recurse
-                            QuerySecurityGroupsMembership_AD(intSecurityGroupID, oPrincipal.Name, FQDN, DomainControllerFQDN, oPrincipal.Sid.Value)
+                            ' And now we need to recurse - a nested group that fails to be queried fails this group too
+                            If Not QuerySecurityGroupsMembership_AD(intSecurityGroupID, oPrincipal.Name, FQDN, DomainControllerFQDN, oPrincipal.Sid.Value) Then blnNestedGroupsQueried = False
                         End If
                     End If
                 Next
@@ -929,7 +931,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
             tmpDataTable.Dispose()
             tmpDataTable = Nothing
 
-            blnReturnValue = True
+            blnReturnValue = blnNestedGroupsQueried
             QuerySecurityGroupsMembership_AD = blnReturnValue
 
         Catch ex As Exception

@@ -53,12 +53,24 @@ Public Class RuleTests
         Assert.Equal(before, Site.Rows("SELECT * FROM PR_SecurityGroupsMembership"))
     End Sub
 
-    <Fact> Sub FailedMemberReadAddsAndRemovesNobody()
-        Site.EditDirectory("msDS-ResultantPSO: CN=Finance PSO", "msDS-ResultantPSO: CN=Gone PSO")
+    ''' <summary>A member's policy object is missing from the directory: in the main group itself, or in the nested EU Staff.</summary>
+    <Theory>
+    <InlineData("msDS-ResultantPSO: CN=Finance PSO", "msDS-ResultantPSO: CN=Gone PSO")>
+    <InlineData("sAMAccountName: hans", "sAMAccountName: hans" & vbLf & "msDS-ResultantPSO: CN=Gone PSO")>
+    Sub FailedMemberReadAddsAndRemovesNobody(find As String, replace As String)
+        Site.EditDirectory(find, replace)
         Dim before = Site.Rows("SELECT * FROM PR_SecurityGroupsMembership")
         Call New Site().ClickMenu(3, 1)
         Assert.Equal(before, Site.Rows("SELECT * FROM PR_SecurityGroupsMembership"))
         Assert.Equal({"Password Reset Users|" & Date.Today.ToString("yyyy-MM-dd")}, Site.Rows("SELECT SecurityGroupName, substr(ADSyncTime, 1, 10) FROM PR_SecurityGroups WHERE SecurityGroupID = 1"))
         Assert.Single(Site.Rows("SELECT * FROM DebugInfo WHERE Level = 'Error'"))
+    End Sub
+
+    <Fact> Sub GroupReachedByTwoPathsIsWalkedOnce()
+        ' Helpdesk Staff (carol, dave) takes carol's place in the main group and is nested in EU Staff too.
+        Site.EditDirectory("member: CN=Carol Chen,CN=Users,DC=corp,DC=example,DC=com" & vbLf & "member: CN=Frank", "member: CN=Helpdesk Staff,OU=Groups,DC=corp,DC=example,DC=com" & vbLf & "member: CN=Frank",
+                           "member: CN=Hans Huber,CN=Users,DC=eu,DC=corp,DC=example,DC=com", "member: CN=Hans Huber,CN=Users,DC=eu,DC=corp,DC=example,DC=com" & vbLf & "member: CN=Helpdesk Staff,OU=Groups,DC=corp,DC=example,DC=com")
+        Call New Site().ClickMenu(3, 1)
+        Assert.Single(Site.Rows("SELECT * FROM PR_SecurityGroupsMembership WHERE SecurityGroupID = 1 AND UserID = 'corp\carol'"))
     End Sub
 End Class
