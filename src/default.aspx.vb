@@ -678,6 +678,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
         ' Some weird conversion crap going on here
         ' http://support.microsoft.com/kb/906305
         DaysTilExpire = CInt(CDbl(objMaxPasswordAge.HighPart * (2 ^ 32) + objMaxPasswordAge.LowPart) / -864000000000)
+        myDirectoryEntry.Dispose()
 
         ReturnDomainMaxPwdAgeInDays = DaysTilExpire
     End Function
@@ -846,7 +847,9 @@ Partial Class admin_passwordresetportal_securitygroups_default
                                         End Select
                                     Next
                                 End If
+                                objResults.Dispose()
                             End If
+                            objADUser_DirectorySearcher.Dispose()
                             '
                             ' End of querying Password Settings Objects
                             '
@@ -883,6 +886,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
                                     tmpDataTable.Rows.Add(strmsDSResultantPSO, intPSOMaxPasswordAge)
                                     intADSecurityGroupMaxPasswordAgeInDays = intPSOMaxPasswordAge
 
+                                    PSOResults.Dispose()
                                     PSOdirectorySearcher.Dispose()
                                     objADUser.Dispose()
                                 Else
