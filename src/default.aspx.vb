@@ -126,7 +126,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
     ''' RadGrid1_ItemDataBound: 0 group ID, 1 name, 2 NetBIOS domain, 3 ObjectSID, 4 FQDN, 5
     ''' privileged account ID, 6 ADDomainLDAP, 7 domain controller FQDN.
     ''' </summary>
-    Protected Sub RadMenu1_ItemClick(sender As Object, e As Telerik.Web.UI.RadMenuEventArgs)    ' This actions processes input from the Searchable Database Menu (Check In, Check Out, Delete and Force Delete)
+    Protected Sub RadMenu1_ItemClick(sender As Object, e As Telerik.Web.UI.RadMenuEventArgs)    ' Processes the row menu: View Members, Manual Synchronization and Delete
         Dim value As String = e.Item.Value.ToString()
 
         Dim delimiter As Char() = {"¿"c}
@@ -144,6 +144,9 @@ Partial Class admin_passwordresetportal_securitygroups_default
                 Response.Redirect("viewmembers.aspx")
 
             Case "Manual Synchronization"
+                ' Runs ManualResynchronize with arguments in signature order, not array order: element
+                ' 7 (domain controller FQDN) goes in sixth and element 5 (privileged account ID) goes
+                ' in seventh.
                 ManualResynchronize(tmpArray(0), tmpArray(1), tmpArray(2), tmpArray(3), tmpArray(4), tmpArray(7), tmpArray(5), tmpArray(6))
                 ' Rebinding shows the new ADSyncTime.
                 RadGrid1.Rebind()
@@ -542,7 +545,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
                     strSecurityGroupName = LCase(SecurityGroupName)
 
-                    ' We use the SID Filter a
+                    ' We use the SID filter, as the group's name may have changed
                     mySearcher.Filter = "(&(objectClass=group)(objectSID=" & ObjectSID & "))"
 
 
@@ -1116,7 +1119,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
                         DBCommand.Parameters.AddWithValue("Surname", tmpDataRow("Surname").ToString)    ' This is the new value from AD
 
                         ' An empty directory e-mail keeps the stored address, per the note above.
-                        ' UserPrincipalName is handled the same way at 1170.
+                        ' UserPrincipalName is handled the same way below.
                         If tmpDataRow("EmailAddress").ToString = "" Then
                             DBCommand.Parameters.AddWithValue("EmailAddress", EmailAddress)    ' This is the new value from AD
                         Else : DBCommand.Parameters.AddWithValue("EmailAddress", tmpDataRow("EmailAddress").ToString)    ' This is the new value from AD
@@ -1284,9 +1287,6 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
             intRowsAffected = DBCommand.ExecuteNonQuery()
 
-            ' Runs ManualResynchronize with arguments in signature order, not array order: element
-            ' 7 (domain controller FQDN) goes in sixth and element 5 (privileged account ID) goes
-            ' in seventh.
             DBCommand.Dispose()
             DBConnection.Dispose()
         End Using
