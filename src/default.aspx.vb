@@ -157,8 +157,6 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
 
             Case "Delete"
-                Dim tmpPrefix As String = "This was caused by the Security Group " & tmpArray(1) & " being deleted from Passwordstate. "
-
                 PasswordResetPortal.SecurityGroup.DeleteSecurityGroup(tmpArray(0), tmpArray(1))
                 RadGrid1.Rebind()
 
@@ -214,7 +212,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
     Protected Sub RadGrid1_ItemCommand(ByVal source As Object, ByVal e As Telerik.Web.UI.GridCommandEventArgs) Handles RadGrid1.ItemCommand
         If e.CommandName = "EditSecurityGroup" Then
-            Dim Arr(), ID, tmpPage, PrivilegedAccountID, strDomainName, strObjectSID, strSGName, tmpText As String
+            Dim Arr(), ID, tmpPage As String
 
             ' Only the first element, the group ID, is used.
             ID = e.CommandArgument.ToString()
@@ -237,16 +235,9 @@ Partial Class admin_passwordresetportal_securitygroups_default
     ''' stored user fields. An exception at any step is logged and the remaining steps are skipped.
     ''' </summary>
     Sub ManualResynchronize(ByVal SecurityGroupID As Integer, ByVal SecurityGroupName As String, ByVal ADDomainNetBIOS As String, ByVal ObjectSID As String, ByVal FQDN As String, ByVal DomainControllerFQDN As String, ByVal PrivilegedAccountID As String, ByVal ADDomainLDAP As String)
-        Dim strQueryDomainName As String
-        Dim strAdvErrMsg As String = ""
-        Dim intADMaxPwdAgeInDays, intAddToSecurityGroupStatus As Integer
-
-        Dim strHTML, strPlainText As String
-
         Dim blnSecurityGroupQueried As Boolean
 
 
-        strQueryDomainName = ""
         blnSecurityGroupQueried = False
 
         ' Must run before SecurityGroupExists and QuerySecurityGroupsMembership_AD, which read the
@@ -446,11 +437,10 @@ Partial Class admin_passwordresetportal_securitygroups_default
     ''' </summary>
     Function QueryUserAccounts(ByVal SecurityGroupID As String) As DataTable
         ' Depending on the parameter passed, this function returns all users either in all security groups, or only in a specific one
-        Dim strSQL, strADDomainNetBIOS As String
-        strSQL = "" : strADDomainNetBIOS = ""
+        Dim strSQL As String
+        strSQL = ""
 
         Dim tmpDataTable As New DataTable
-        Dim tmpDataRow As DataRow
 
         tmpDataTable = New DataTable
         tmpDataTable.Columns.Add("SID")
@@ -527,11 +517,9 @@ Partial Class admin_passwordresetportal_securitygroups_default
     ''' </summary>
     Function SecurityGroupExists(ByVal SecurityGroupName As String, ByVal ADDomainNetBIOS As String, ByVal ObjectSID As String, ByVal FQDN As String, ByVal ADDomainLDAP As String, ByVal PrivilegedAccountUserName As String, ByVal PrivilegedAccountPassword As String) As Integer
         Dim intReturnValue As Integer = 0
-        Dim strAdvErrMsg, strSecurityGroupName, strDomainName, strObjectSID, strCN As String
+        Dim strSecurityGroupName, strCN As String
 
         Try
-            strDomainName = ADDomainNetBIOS
-
             Dim myDirectoryEntry As New DirectoryEntry("LDAP://" & FQDN & ":636", PrivilegedAccountUserName, PrivilegedAccountPassword, AuthenticationTypes.Encryption)
             Using (myDirectoryEntry)
                 Using mySearcher As New DirectorySearcher(myDirectoryEntry)
@@ -602,11 +590,10 @@ Partial Class admin_passwordresetportal_securitygroups_default
     ''' </summary>
     Function QuerySecurityGroupsMembership_PS(ByVal SecurityGroupID As String) As DataTable
         ' This function returns all users in the specified security group
-        Dim strSQL, strADDomainNetBIOS As String
-        strSQL = "" : strADDomainNetBIOS = ""
+        Dim strSQL As String
+        strSQL = ""
 
         Dim tmpDataTable As New DataTable
-        Dim tmpDataRow As DataRow
 
         tmpDataTable = New DataTable
         tmpDataTable.Columns.Add("SGMID")
@@ -705,8 +692,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
         tmpDataTable.Columns.Add("MaximumPasswordAge")
 
         Dim AllDomainsTable As DataTable
-        Dim tmpDataRow As DataRow
-        Dim intDomainMaximumPasswordAge, intSecurityGroupMembersProcessed As Integer
+        Dim intDomainMaximumPasswordAge As Integer
 
 
         Try
@@ -735,9 +721,8 @@ Partial Class admin_passwordresetportal_securitygroups_default
             Dim oGroupPrincipal As GroupPrincipal = GroupPrincipal.FindByIdentity(oContext, ObjectSID)
 
             If oGroupPrincipal IsNot Nothing Then
-                Dim strDisplayName, ADUserID, intADMaxPwdAgeInDays, strFirstName, strSurname, strEmailAddress, _
+                Dim strDisplayName, ADUserID, strFirstName, strSurname, strEmailAddress, _
                     strSID, strUserPrincipalName As String
-                Dim intLDAPEnabled As Boolean
 
                 ' GetMembers without recursion returns direct members only. Nested groups are
                 ' walked by this method itself, so visited SIDs can be tracked.
@@ -781,12 +766,10 @@ Partial Class admin_passwordresetportal_securitygroups_default
                             Dim blnPSOExists As Boolean = False
                             Dim dtLastPasswordSet As DateTime = New DateTime
                             Dim intADSecurityGroupMaxPasswordAgeInDays As Double = 0.0    ' If the user account has a PSO, we need to override the default ADSecurityGroupMaxPasswordAgeInDays as we will use this to check for password expiry
-                            Dim intPasswordAge As Integer = 0
                             Dim strmsDSResultantPSO As String = ""
                             Dim blnUserCannotChangePassword, blnPasswordNeverExpires As Boolean
                             blnUserCannotChangePassword = oUserPrincipal.UserCannotChangePassword
                             blnPasswordNeverExpires = oUserPrincipal.PasswordNeverExpires
-                            Dim intADHours As Int64
 
                             Dim nullableDateTime As DateTime?
 
@@ -1326,7 +1309,6 @@ Partial Class admin_passwordresetportal_securitygroups_default
     Function CheckIfUserIDIn_AllUserAccounts_DataTable(ByVal SID As String) As Boolean
         Dim blnReturnValue As Boolean = False
 
-        Dim tmpSID As String
         Dim query = From myRow In AllUserAccounts_DataTable Where myRow.Field(Of String)("SID").ToLower = SID.ToLower
 
         ' Need to get the number of user accounts that match.
