@@ -127,7 +127,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
     ''' privileged account ID, 6 ADDomainLDAP, 7 domain controller FQDN.
     ''' </summary>
     Protected Sub RadMenu1_ItemClick(sender As Object, e As Telerik.Web.UI.RadMenuEventArgs)    ' Processes the row menu: View Members, Manual Synchronization and Delete
-        Dim value As String = e.Item.Value.ToString()
+        Dim value As String = e.Item.Value
 
         Dim delimiter As Char() = {"¿"c}
 
@@ -152,8 +152,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
                 RadGrid1.Rebind()
                 HttpContext.Current.Session.Timeout = HttpContext.Current.Session("InactivityTimeout")
 
-                Dim sb As String = "syncProcessComplete();"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "RunJavascript", sb.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "RunJavascript", "syncProcessComplete();", True)
 
 
             Case "Delete"
@@ -171,14 +170,14 @@ Partial Class admin_passwordresetportal_securitygroups_default
             Dim strSecurityGroupID, strSecurityGroupName, strADDomainNetBIOS, strPrivilegedAccountID, strADSGFQDN, strObjectSID, strADDomainLDAP, strDomainControllerFQDN As String
 
             ' Each key read here must be listed in the grid's DataKeyNames, or the lookup fails.
-            strSecurityGroupID = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("SecurityGroupID").ToString
-            strSecurityGroupName = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("SecurityGroupName").ToString
-            strADDomainNetBIOS = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("ADDomainNetBIOS").ToString
-            strObjectSID = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("ObjectSID").ToString
-            strADSGFQDN = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("FQDN").ToString
-            strPrivilegedAccountID = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("PrivilegedAccountID").ToString
-            strADDomainLDAP = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("ADDomainLDAP").ToString
-            strDomainControllerFQDN = CType(e.Item, GridDataItem).OwnerTableView.DataKeyValues(e.Item.ItemIndex)("DomainControllerFQDN").ToString
+            strSecurityGroupID = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("SecurityGroupID").ToString
+            strSecurityGroupName = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("SecurityGroupName").ToString
+            strADDomainNetBIOS = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("ADDomainNetBIOS").ToString
+            strObjectSID = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("ObjectSID").ToString
+            strADSGFQDN = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("FQDN").ToString
+            strPrivilegedAccountID = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("PrivilegedAccountID").ToString
+            strADDomainLDAP = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("ADDomainLDAP").ToString
+            strDomainControllerFQDN = e.Item.OwnerTableView.DataKeyValues(e.Item.ItemIndex)("DomainControllerFQDN").ToString
 
 
             ' No field may contain ¿, because RadMenu1_ItemClick splits on it and reads each field
@@ -195,15 +194,15 @@ Partial Class admin_passwordresetportal_securitygroups_default
             If (TypeOf (e.Item) Is GridDataItem) Then
                 Dim row As GridDataItem = DirectCast(e.Item, GridDataItem)
                 ' This stored time is shown as "---" instead of a date.
-                If (DirectCast(row, GridEditableItem).GetDataKeyValue("ADSyncTime") = "1900-01-01 00:00:00") Then
+                If (row.GetDataKeyValue("ADSyncTime") = "1900-01-01 00:00:00") Then
                     row("ADSyncTime").Text = "---"
                 End If
             End If
 
 
             If Session("PassiveNode") = True Then
-                DirectCast(RadMenu1.FindItemByText("Manual Synchronization"), RadMenuItem).Enabled = False
-                DirectCast(RadMenu1.FindItemByText("Delete"), RadMenuItem).Enabled = False
+                RadMenu1.FindItemByText("Manual Synchronization").Enabled = False
+                RadMenu1.FindItemByText("Delete").Enabled = False
             End If
 
         End If
@@ -212,18 +211,15 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
     Protected Sub RadGrid1_ItemCommand(ByVal source As Object, ByVal e As Telerik.Web.UI.GridCommandEventArgs) Handles RadGrid1.ItemCommand
         If e.CommandName = "EditSecurityGroup" Then
-            Dim Arr(), ID, tmpPage As String
+            Dim Arr(), ID As String
 
             ' Only the first element, the group ID, is used.
             ID = e.CommandArgument.ToString()
             Dim delimiter As Char() = {"¿"c}
             Arr = ID.Split(delimiter)
 
-            tmpPage = ""
-
             Session("SecurityGroupID") = Arr(0)
-            tmpPage = "editadsg.aspx"
-            Response.Redirect(tmpPage)
+            Response.Redirect("editadsg.aspx")
         End If
     End Sub
 
@@ -419,10 +415,10 @@ Partial Class admin_passwordresetportal_securitygroups_default
             SecurityGroupsMembership_AD_Combined_DataTable = Nothing
 
         Catch ex As Exception
-            HttpContext.Current.Session("ErrorCode") = ex.Message.ToString()
-            HttpContext.Current.Session("stacktrace") = ex.StackTrace.ToString
+            HttpContext.Current.Session("ErrorCode") = ex.Message
+            HttpContext.Current.Session("stacktrace") = ex.StackTrace
 
-            Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString() & ", StackTrace = " & ex.StackTrace.ToString(), "Error")
+            Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message & ", StackTrace = " & ex.StackTrace, "Error")
 
             Exit Sub
         End Try
@@ -442,7 +438,6 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
         Dim tmpDataTable As New DataTable
 
-        tmpDataTable = New DataTable
         tmpDataTable.Columns.Add("SID")
         tmpDataTable.Columns.Add("UserID")
         tmpDataTable.Columns.Add("FirstName")
@@ -528,8 +523,6 @@ Partial Class admin_passwordresetportal_securitygroups_default
                     ' not cut the result set short.
                     mySearcher.PageSize = 1000
                     mySearcher.SearchScope = SearchScope.Subtree
-                    Dim x As TimeSpan = mySearcher.ServerTimeLimit
-                    mySearcher.ServerTimeLimit = x
 
                     strSecurityGroupName = LCase(SecurityGroupName)
 
@@ -595,7 +588,6 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
         Dim tmpDataTable As New DataTable
 
-        tmpDataTable = New DataTable
         tmpDataTable.Columns.Add("SGMID")
         tmpDataTable.Columns.Add("SecurityGroupID")
         tmpDataTable.Columns.Add("UserID")
@@ -685,7 +677,6 @@ Partial Class admin_passwordresetportal_securitygroups_default
         Dim blnNestedGroupsQueried As Boolean = True    ' Set to False when a nested group could not be queried
         Dim tmpDataTable As New DataTable
 
-        tmpDataTable = New DataTable
         ' Per-call cache mapping a PSO distinguished name to its maximum age in days, so each PSO
         ' is read once per group level. A recursive call starts with an empty cache.
         tmpDataTable.Columns.Add("PSO")
@@ -699,7 +690,6 @@ Partial Class admin_passwordresetportal_securitygroups_default
             ' Default maximum age for members that have no fine-grained policy.
             intDomainMaximumPasswordAge = ReturnDomainMaxPwdAgeInDays(FQDN, DomainControllerFQDN, Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString)
 
-            AllDomainsTable = New DataTable
             AllDomainsTable = PasswordResetPortal.ActiveDirectory.QueryAllDomainsSortedByFQDNLength()
 
             Dim strFQDN As String
@@ -771,17 +761,11 @@ Partial Class admin_passwordresetportal_securitygroups_default
                             blnUserCannotChangePassword = oUserPrincipal.UserCannotChangePassword
                             blnPasswordNeverExpires = oUserPrincipal.PasswordNeverExpires
 
-                            Dim nullableDateTime As DateTime?
-
                             ' When LastPasswordSet has no value, dtLastPasswordSet stays the
                             ' default DateTime (year 0001). CheckChangedForUserFields treats that
                             ' as "not set".
                             If oUserPrincipal.LastPasswordSet.HasValue Then
-                                nullableDateTime = oUserPrincipal.LastPasswordSet
-
-                                If nullableDateTime.ToString() <> "" Then
-                                    dtLastPasswordSet = oUserPrincipal.LastPasswordSet
-                                End If
+                                dtLastPasswordSet = oUserPrincipal.LastPasswordSet
                             End If
 
 
@@ -791,7 +775,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
 
                             ' Now query the user's NetBIOS domain from its distinguished name
-                            ADUserID = PasswordResetPortal.ActiveDirectory.GetUsersDomainNetBIOSFromDistinguishedName(AllDomainsTable, oUserPrincipal.SamAccountName, oPrincipal.DistinguishedName.ToString, Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString)
+                            ADUserID = PasswordResetPortal.ActiveDirectory.GetUsersDomainNetBIOSFromDistinguishedName(AllDomainsTable, oUserPrincipal.SamAccountName, oPrincipal.DistinguishedName, Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString)
 
                             Dim boolDirectoryEntryEnabled As Boolean = True
                             Dim tmpUserEnabled As Boolean? = oUserPrincipal.Enabled
@@ -925,21 +909,21 @@ Partial Class admin_passwordresetportal_securitygroups_default
             QuerySecurityGroupsMembership_AD = blnReturnValue
 
         Catch ex As Exception
-            HttpContext.Current.Session("ErrorCode") = ex.Message.ToString()
-            HttpContext.Current.Session("stacktrace") = ex.StackTrace.ToString
+            HttpContext.Current.Session("ErrorCode") = ex.Message
+            HttpContext.Current.Session("stacktrace") = ex.StackTrace
 
             Dim tmpErrorMessage As String = ""
 
             ' This directory message is reworded to point at the privileges of the domain's
             ' privileged account.
-            If ex.Message.ToString.Contains("The specified directory service attribute or value does not exist") Then
+            If ex.Message.Contains("The specified directory service attribute or value does not exist") Then
                 tmpErrorMessage = "It appears the Privileged Account Credential for the domain may not have sufficient privileges to query one or more user accounts in the Security Group '" & strSecurityGroup & "'."
 
-            Else : tmpErrorMessage = ex.Message.ToString
+            Else : tmpErrorMessage = ex.Message
             End If
 
             ' Adding this error to the Debug Information page
-            Passwordstate.Common.AddDebugInfoDataNoRedirect("General Error", "Error Code = " & tmpErrorMessage & ", StackTrace = " & ex.StackTrace.ToString(), "Error")
+            Passwordstate.Common.AddDebugInfoDataNoRedirect("General Error", "Error Code = " & tmpErrorMessage & ", StackTrace = " & ex.StackTrace, "Error")
 
             QuerySecurityGroupsMembership_AD = blnReturnValue    ' Only return False when there was an error
         End Try
@@ -1203,10 +1187,10 @@ Partial Class admin_passwordresetportal_securitygroups_default
         Catch ex As Exception
             ' An error ends the check for this SID only. It is recorded in session and in the
             ' debug log.
-            HttpContext.Current.Session("ErrorCode") = ex.Message.ToString()
-            HttpContext.Current.Session("stacktrace") = ex.StackTrace.ToString
+            HttpContext.Current.Session("ErrorCode") = ex.Message
+            HttpContext.Current.Session("stacktrace") = ex.StackTrace
 
-            Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString() & ", StackTrace = " & ex.StackTrace.ToString(), "Error")
+            Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message & ", StackTrace = " & ex.StackTrace, "Error")
 
             Exit Sub
         End Try
@@ -1435,8 +1419,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
         ' Going back to the prompt item lets the same action be chosen again and raise this event.
         GridActionsComboBox.SelectedValue = "Grid Layout Actions..."
 
-        Dim sb As String = "displayPopupMessage('Grid Settings Successfully Saved.');"
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "runJavaScript", sb.ToString(), True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "runJavaScript", "displayPopupMessage('Grid Settings Successfully Saved.');", True)
     End Sub
     ' End of Actions Grid code
 

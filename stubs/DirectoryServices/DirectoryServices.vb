@@ -90,7 +90,6 @@ Namespace System.DirectoryServices
         Public Property Filter As String = "(objectClass=*)"
         Public Property SearchScope As SearchScope = DirectoryServices.SearchScope.Subtree
         Public Property PageSize As Integer
-        Public Property ServerTimeLimit As TimeSpan = TimeSpan.FromSeconds(-1)
         Public ReadOnly Property PropertiesToLoad As New Specialized.StringCollection
 
         Public Sub New(searchRoot As DirectoryEntry)
