@@ -182,13 +182,13 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
             ' No field may contain ¿, because RadMenu1_ItemClick splits on it and reads each field
             ' by its position.
-            Dim tmpSecurityGroupID As String = strSecurityGroupID & "¿" & strSecurityGroupName & "¿" & strADDomainNetBIOS & "¿" & strObjectSID & "¿" & strADSGFQDN & "¿" & strPrivilegedAccountID & "¿" & strADDomainLDAP & "¿" & strDomainControllerFQDN
+            Dim strMenuItemValue As String = strSecurityGroupID & "¿" & strSecurityGroupName & "¿" & strADDomainNetBIOS & "¿" & strObjectSID & "¿" & strADSGFQDN & "¿" & strPrivilegedAccountID & "¿" & strADDomainLDAP & "¿" & strDomainControllerFQDN
 
             ' All three items carry the same value, and RadMenu1_ItemClick tells them apart only
             ' by item text, so these texts must match the Case labels there.
-            RadMenu1.FindItemByText("Manual Synchronization").Value = tmpSecurityGroupID
-            RadMenu1.FindItemByText("Delete").Value = tmpSecurityGroupID
-            RadMenu1.FindItemByText("View Members").Value = tmpSecurityGroupID
+            RadMenu1.FindItemByText("Manual Synchronization").Value = strMenuItemValue
+            RadMenu1.FindItemByText("Delete").Value = strMenuItemValue
+            RadMenu1.FindItemByText("View Members").Value = strMenuItemValue
 
 
             If (TypeOf (e.Item) Is GridDataItem) Then
@@ -211,12 +211,12 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
     Protected Sub RadGrid1_ItemCommand(ByVal source As Object, ByVal e As Telerik.Web.UI.GridCommandEventArgs) Handles RadGrid1.ItemCommand
         If e.CommandName = "EditSecurityGroup" Then
-            Dim Arr(), ID As String
+            Dim Arr(), strCommandArgument As String
 
             ' Only the first element, the group ID, is used.
-            ID = e.CommandArgument.ToString()
+            strCommandArgument = e.CommandArgument.ToString()
             Dim delimiter As Char() = {"¿"c}
-            Arr = ID.Split(delimiter)
+            Arr = strCommandArgument.Split(delimiter)
 
             Session("SecurityGroupID") = Arr(0)
             Response.Redirect("editadsg.aspx")
@@ -659,7 +659,7 @@ Partial Class admin_passwordresetportal_securitygroups_default
 
         ' Some weird conversion crap going on here
         ' http://support.microsoft.com/kb/906305
-        DaysTilExpire = CInt(CDbl(objMaxPasswordAge.HighPart * (2 ^ 32) + objMaxPasswordAge.LowPart) / -864000000000)
+        DaysTilExpire = CInt(CDbl(objMaxPasswordAge.HighPart * (2 ^ 32) + objMaxPasswordAge.LowPart) / -TimeSpan.TicksPerDay)
         myDirectoryEntry.Dispose()
 
         ReturnDomainMaxPwdAgeInDays = DaysTilExpire
@@ -833,11 +833,11 @@ Partial Class admin_passwordresetportal_securitygroups_default
                                     Dim intPSOMaxPasswordAge As Double = 0.0
 
                                     ' Go and query the Password Settings Object to get the value for msDS-MaximumPasswordAge
-                                    Dim objADUser As DirectoryEntry
-                                    objADUser = New DirectoryEntry("LDAP://" & strFQDN & ":636/" & strmsDSResultantPSO, Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString)
+                                    Dim objPSO_DirectoryEntry As DirectoryEntry
+                                    objPSO_DirectoryEntry = New DirectoryEntry("LDAP://" & strFQDN & ":636/" & strmsDSResultantPSO, Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString)
 
                                     Dim PSOdirectorySearcher As DirectorySearcher
-                                    PSOdirectorySearcher = New DirectorySearcher(objADUser)
+                                    PSOdirectorySearcher = New DirectorySearcher(objPSO_DirectoryEntry)
 
                                     PSOdirectorySearcher.Filter = "(objectClass=msDS-PasswordSettings)"
                                     PSOdirectorySearcher.SearchScope = System.DirectoryServices.SearchScope.Subtree
@@ -850,15 +850,15 @@ Partial Class admin_passwordresetportal_securitygroups_default
                                     ' gives 60.
                                     Dim maxPasswordAgeInterval As Long = DirectCast(PSOResults(0).Properties("msDS-MaximumPasswordAge")(0), Long)
 
-                                    Dim seconds As Long
-                                    seconds = Math.Abs(maxPasswordAgeInterval)
-                                    intPSOMaxPasswordAge = (seconds / 864000000000)
+                                    Dim intervals As Long
+                                    intervals = Math.Abs(maxPasswordAgeInterval)
+                                    intPSOMaxPasswordAge = (intervals / TimeSpan.TicksPerDay)
                                     tmpDataTable.Rows.Add(strmsDSResultantPSO, intPSOMaxPasswordAge)
                                     intADSecurityGroupMaxPasswordAgeInDays = intPSOMaxPasswordAge
 
                                     PSOResults.Dispose()
                                     PSOdirectorySearcher.Dispose()
-                                    objADUser.Dispose()
+                                    objPSO_DirectoryEntry.Dispose()
                                 Else
                                     intADSecurityGroupMaxPasswordAgeInDays = ReturnMaximumPasswordAge(tmpDataTable, strmsDSResultantPSO)
                                 End If
